@@ -1841,8 +1841,8 @@ OpenRevit:
                             Dim allLines As String() = {""}
                             Dim lines As IEnumerable(Of String) = DirectCast(allLines, IEnumerable(Of String))
                             File.WriteAllLines(InputFilePath, lines, System.Text.Encoding.Unicode)
-                            For Each Task In AllAutomationListboxItems
-                                WriteTaskToNewScheduleTasksFile(Task, InputFilePath)
+                            For Each QueuedTask In AllAutomationListboxItems
+                                WriteTaskToNewScheduleTasksFile(QueuedTask, InputFilePath)
                             Next
                         Catch ex As Exception
                             MsgBox("Error in creating schedule file." & vbNewLine & vbNewLine & ex.Message, vbOKOnly, "Failed to create file")
