@@ -571,25 +571,25 @@ Class MainWindow
             ' FileMode.Create truncates the file, so afterwards it holds exactly ListOfAllPresets.
             ' Closing the writer also closes the stream.
             Dim fs As FileStream = New FileStream(path, FileMode.Create, FileAccess.Write)
-            Dim sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.Unicode)
-            For Each Preset In ListOfAllPresets
-                Dim OpenDetached As String = "0"
-                Dim SyncBeforeClose As String = "0"
-                Dim LeaveOpen As String = "0"
-                If Preset.OpenDetached = True Then
-                    OpenDetached = "1"
-                End If
-                If Preset.SyncBeforeClose = True Then
-                    SyncBeforeClose = "1"
-                End If
-                If Preset.LeaveOpen = True Then
-                    LeaveOpen = "1"
-                End If
-                sw.WriteLine(Preset.PresetName & vbTab & Preset.ModelName & vbTab & Preset.CentralPath & vbTab & Preset.RevitVersion & vbTab & Preset.ProjectGUID & vbTab &
-                             Preset.ModelGUID & vbTab & Preset.Tool & vbTab & Preset.RFFunction & vbTab & Preset.FunctionParameters & vbTab & Preset.CSFilePath & vbTab & Preset.Creator & vbTab &
-                             OpenDetached & vbTab & Preset.BIM360CloudRegion & vbTab & SyncBeforeClose & vbTab & LeaveOpen & vbTab & vbTab)
-            Next
-            sw.Close()
+            Using sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.Unicode)
+                For Each Preset In ListOfAllPresets
+                    Dim OpenDetached As String = "0"
+                    Dim SyncBeforeClose As String = "0"
+                    Dim LeaveOpen As String = "0"
+                    If Preset.OpenDetached = True Then
+                        OpenDetached = "1"
+                    End If
+                    If Preset.SyncBeforeClose = True Then
+                        SyncBeforeClose = "1"
+                    End If
+                    If Preset.LeaveOpen = True Then
+                        LeaveOpen = "1"
+                    End If
+                    sw.WriteLine(Preset.PresetName & vbTab & Preset.ModelName & vbTab & Preset.CentralPath & vbTab & Preset.RevitVersion & vbTab & Preset.ProjectGUID & vbTab &
+                                 Preset.ModelGUID & vbTab & Preset.Tool & vbTab & Preset.RFFunction & vbTab & Preset.FunctionParameters & vbTab & Preset.CSFilePath & vbTab & Preset.Creator & vbTab &
+                                 OpenDetached & vbTab & Preset.BIM360CloudRegion & vbTab & SyncBeforeClose & vbTab & LeaveOpen & vbTab & vbTab)
+                Next
+            End Using
         Catch ex As Exception
             MsgBox("Errror in writing presets file." & vbNewLine & ex.Message,, "File Write Error")
         End Try
@@ -700,25 +700,25 @@ Class MainWindow
 
         Dim FilePathToWrite As String = RFCollectionsPath
         Dim fs As FileStream = New FileStream(FilePathToWrite, FileMode.Create, FileAccess.Write)
-        Dim sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.Unicode)
-        For Each Preset In MyCollectionsList
-            Dim OpenDetached As String = "0"
-            Dim SyncBeforeClose As String = "0"
-            Dim LeaveOpen As String = "0"
-            If Preset.OpenDetached = True Then
-                OpenDetached = "1"
-            End If
-            If Preset.SyncBeforeClose = True Then
-                SyncBeforeClose = "1"
-            End If
-            If Preset.LeaveOpen = True Then
-                LeaveOpen = "1"
-            End If
-            sw.WriteLine(Preset.CollectionName & vbTab & Preset.PresetName & vbTab & Preset.ModelName & vbTab & Preset.CentralPath & vbTab & Preset.RevitVersion & vbTab & Preset.ProjectGUID & vbTab &
-                             Preset.ModelGUID & vbTab & Preset.Tool & vbTab & Preset.RFFunction & vbTab & Preset.FunctionParameters & vbTab & Preset.CSFilePath & vbTab & Preset.Creator & vbTab &
-                             OpenDetached & vbTab & Preset.BIM360CloudRegion & vbTab & SyncBeforeClose & vbTab & LeaveOpen & vbTab & vbTab)
-        Next
-        sw.Close()
+        Using sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.Unicode)
+            For Each Preset In MyCollectionsList
+                Dim OpenDetached As String = "0"
+                Dim SyncBeforeClose As String = "0"
+                Dim LeaveOpen As String = "0"
+                If Preset.OpenDetached = True Then
+                    OpenDetached = "1"
+                End If
+                If Preset.SyncBeforeClose = True Then
+                    SyncBeforeClose = "1"
+                End If
+                If Preset.LeaveOpen = True Then
+                    LeaveOpen = "1"
+                End If
+                sw.WriteLine(Preset.CollectionName & vbTab & Preset.PresetName & vbTab & Preset.ModelName & vbTab & Preset.CentralPath & vbTab & Preset.RevitVersion & vbTab & Preset.ProjectGUID & vbTab &
+                                 Preset.ModelGUID & vbTab & Preset.Tool & vbTab & Preset.RFFunction & vbTab & Preset.FunctionParameters & vbTab & Preset.CSFilePath & vbTab & Preset.Creator & vbTab &
+                                 OpenDetached & vbTab & Preset.BIM360CloudRegion & vbTab & SyncBeforeClose & vbTab & LeaveOpen & vbTab & vbTab)
+            Next
+        End Using
 
     End Sub
 
@@ -1860,7 +1860,7 @@ OpenRevit:
                 End While
                 ' This is reached only after registration succeeds, because Cancel leaves with
                 ' Exit Sub and errors jump to the Catch.
-                Dim processToOpenTaskScheduler As New ProcessStartInfo("taskschd.msc", "/s")
+                Dim processToOpenTaskScheduler As New ProcessStartInfo("taskschd.msc", "/s") With {.UseShellExecute = True}
                 Process.Start(processToOpenTaskScheduler)
                 Dim taskInstructionsWindow As New TaskSchedulerInstructions
                 taskInstructionsWindow.ShowDialog()
@@ -1940,8 +1940,12 @@ OpenRevit:
 
             ' The whole file is rewritten from CollectionList, which is why every other collection
             ' was read in first.
-            TransferAllCollectionsToText(MyCollectionsFilePath, CollectionList)
-            MsgBox("Finished writing to Collections file: " & MyCollectionsFilePath,, "Saved")
+            Try
+                TransferAllCollectionsToText(MyCollectionsFilePath, CollectionList)
+                MsgBox("Finished writing to Collections file: " & MyCollectionsFilePath,, "Saved")
+            Catch ex As Exception
+                MsgBox("Error in writing collections file." & vbNewLine & ex.Message,, "File Write Error")
+            End Try
         Else
             MsgBox("Cancelled.",, "No Collection Name Selected")
         End If

@@ -98,10 +98,10 @@ Public Class Settings_Export
 
         SaveLocation = SaveLocationTextBox.Text
 
-        ' Fields are positional and comma-separated, with only LinkSelection, SetElementIDs and
-        ' SaveLocation quoted. With the defaults and folder D:\Out this gives
-        ' 1,"[ALL]",1,0,1,Linked Files,0,1,1,0,"",0,"D:\Out".
-        FunctionParameters = ExportType & ",""" & LinkSelection & """," & SaveRVT & "," & DeleteCAD & "," & UseLinksSubfolder & "," & LinksSubfolder & "," & ExportNWC & "," & NWCType & "," & NWCWholeProject & "," & NWCDirectoryStructure & ",""" & SetElementIDs & """," & NWCConvertLinks & ",""" & SaveLocation & """"
+        ' Fields are positional and comma-separated, with LinkSelection, LinksSubfolder,
+        ' SetElementIDs and SaveLocation quoted. With the defaults and folder D:\Out this gives
+        ' 1,"[ALL]",1,0,1,"Linked Files",0,1,1,0,"",0,"D:\Out".
+        FunctionParameters = ExportType & ",""" & LinkSelection & """," & SaveRVT & "," & DeleteCAD & "," & UseLinksSubfolder & ",""" & LinksSubfolder & """," & ExportNWC & "," & NWCType & "," & NWCWholeProject & "," & NWCDirectoryStructure & ",""" & SetElementIDs & """," & NWCConvertLinks & ",""" & SaveLocation & """"
 
 
         Me.Close()
@@ -138,11 +138,11 @@ Public Class Settings_Export
         If dialog.ShowDialog() = Forms.DialogResult.OK Then
             Dim RFLocations As New FileInfo(dialog.FileName)
             RFPath = RFLocations.Directory.FullName
+
+            Dim ReturnLocation = FileRoutines.GetUNCPath(RFPath)
+
+            SaveLocationTextBox.Text = ReturnLocation
         End If
-
-        Dim ReturnLocation = FileRoutines.GetUNCPath(RFPath)
-
-        SaveLocationTextBox.Text = ReturnLocation
     End Sub
 
     Private Sub ExportNWCCheckbox_Checked(sender As Object, e As RoutedEventArgs) Handles ExportNWCCheckbox.Checked

@@ -188,7 +188,7 @@ Public Class Settings_Schedule
 
     Private Sub OpenWindowsSchedulerLabel_MouseUp(sender As Object, e As Input.MouseButtonEventArgs) Handles OpenWindowsSchedulerLabel.MouseUp
         ' The .msc file is opened through the shell, which picks its registered handler.
-        Process.Start(New ProcessStartInfo("taskschd.msc", "/s"))
+        Process.Start(New ProcessStartInfo("taskschd.msc", "/s") With {.UseShellExecute = True})
     End Sub
 
     Private Sub ShowTaskSchedulerInstructionsLabel_MouseUp(sender As Object, e As Input.MouseButtonEventArgs) Handles ShowTaskSchedulerInstructionsLabel.MouseUp
@@ -219,18 +219,17 @@ Public Class Settings_Schedule
                 ' Use the folder of the selected path
                 Dim fileObj As New IO.FileInfo(fileDialogOBJ.FileName)
                 ' Selecting folder C:\Out returns "C:\Out\[CURRENT FOLDER]", whose Directory is
-                ' C:\Out. If the dialog is cancelled, exportPath stays empty and still replaces
-                ' the text box contents.
+                ' C:\Out. If the dialog is cancelled, the text box keeps its contents.
                 exportPath = fileObj.Directory.FullName
+
+                ' Convert path to UNC in case of mapped networks
+                Dim uncPath As String = FileRoutines.GetUNCPath(exportPath)
+
+                ' Update Save Location TextBox
+                SaveLocationTextBox.Text = uncPath
             End If
 
         End With
-
-        ' Convert path to UNC in case of mapped networks
-        Dim uncPath As String = FileRoutines.GetUNCPath(exportPath)
-
-        ' Update Save Location TextBox
-        SaveLocationTextBox.Text = uncPath
 
     End Sub
 
