@@ -1,7 +1,7 @@
 Imports System.Windows
 
 Public Class Settings_DisplayClashes
-    Public Property CSFilePath As String = ""
+    Public Property PDFFilePath As String = ""
     ''' <summary>
     ''' Only a successful Confirm sets this to False, so closing the window any other way reads as
     ''' cancelled.
@@ -55,70 +55,70 @@ Public Class Settings_DisplayClashes
         End If
 
         'Build function parameters
-        Dim CADExportSheetsParameter As String = "AllSheets"
-        Dim CADExportSheetsParameterSystemfield As String = ""
-        Dim CADExportSheetCreateSubFolder As String = "0"
-        Dim CADExportSheetOpenFolder As String = "0"
-        Dim CADExportType As String = "AllSheetsCombined"
-        Dim CADExportGrouping As String = "0"
+        Dim SheetSet As String = "AllSheets"
+        Dim SheetSetName As String = ""
+        Dim FilterByHostName As String = "0"
+        Dim DatedSubfolder As String = "0"
+        Dim SheetExportGrouping As String = "AllSheetsCombined"
+        Dim SheetExportGroupingNumChar As String = "0"
         Dim SaveLocation As String = ""
-        Dim CADExportSheetOnlyExportWhenModified As String = "0"
+        Dim PrintAllSheets As String = "0"
 
         ' If no sheet option matches, the AllSheets defaults set above are kept.
         If SheetsAllRadioButton.IsChecked = True Then
-            CADExportSheetsParameter = "AllSheets"
-            CADExportSheetsParameterSystemfield = ""
+            SheetSet = "AllSheets"
+            SheetSetName = ""
         ElseIf SheetsThatStartWithRadioButton.IsChecked = True Then
-            CADExportSheetsParameter = "SheetsThatStartWith"
-            CADExportSheetsParameterSystemfield = SheetStartCharactersTextBox.Text
+            SheetSet = "SheetsThatStartWith"
+            SheetSetName = SheetStartCharactersTextBox.Text
         ElseIf PrintSetNamedRadioButton.IsChecked = True Then
-            CADExportSheetsParameter = "PrintSetNamed"
-            CADExportSheetsParameterSystemfield = SheetSetNameTextBox.Text
+            SheetSet = "PrintSetNamed"
+            SheetSetName = SheetSetNameTextBox.Text
         End If
 
         If CreateDatedSubfolder.IsChecked = True Then
-            CADExportSheetOpenFolder = "1"
+            DatedSubfolder = "1"
         End If
 
         If PrintAllSheetsRadioButton.IsChecked = True Then
-            CADExportSheetOnlyExportWhenModified = "1"
+            PrintAllSheets = "1"
         End If
 
 
         ' Only the two grouping options fill the grouping field, each from its own text box; every
         ' other type leaves it empty.
         If SaveAsSingleFileRadioButton.IsChecked = True Then
-            CADExportType = "AllSheetsCombined"
-            CADExportGrouping = ""
+            SheetExportGrouping = "AllSheetsCombined"
+            SheetExportGroupingNumChar = ""
         ElseIf SaveAsIndividualFilesRadioButton.IsChecked = True Then
-            CADExportType = "IndividualSheets"
-            CADExportGrouping = ""
+            SheetExportGrouping = "IndividualSheets"
+            SheetExportGroupingNumChar = ""
         ElseIf SaveAsIndividualFilesReverseNameRadioButton.IsChecked = True Then
-            CADExportType = "IndividualSheetsReverseName"
-            CADExportGrouping = ""
+            SheetExportGrouping = "IndividualSheetsReverseName"
+            SheetExportGroupingNumChar = ""
         ElseIf SaveAsIndividualFilesSheetNumOnlyRadioButton.IsChecked = True Then
-            CADExportType = "IndividualSheetsNumOnly"
-            CADExportGrouping = ""
+            SheetExportGrouping = "IndividualSheetsNumOnly"
+            SheetExportGroupingNumChar = ""
         ElseIf SaveAsIndividualFilesSheetNumAndNameRadioButton.IsChecked = True Then
-            CADExportType = "IndividualSheetsNumAndName"
-            CADExportGrouping = ""
+            SheetExportGrouping = "IndividualSheetsNumAndName"
+            SheetExportGroupingNumChar = ""
         ElseIf GroupSheetsRadioButton.IsChecked = True Then
-            CADExportType = "GroupSheets"
-            CADExportGrouping = GroupPDFByCharNumTextBox.Text
+            SheetExportGrouping = "GroupSheets"
+            SheetExportGroupingNumChar = GroupPDFByCharNumTextBox.Text
         ElseIf GroupSheetsReverseNameRadioButton.IsChecked = True Then
-            CADExportType = "GroupSheetsReverseName"
-            CADExportGrouping = GroupPDFByCharNumTextBox2.Text
+            SheetExportGrouping = "GroupSheetsReverseName"
+            SheetExportGroupingNumChar = GroupPDFByCharNumTextBox2.Text
         End If
 
         SaveLocation = SaveLocationTextBox.Text
 
-        ' Fields are positional: sheet filter, quoted filter text, subfolder flag, export type,
-        ' grouping, quoted save path, modified-only flag, open-folder flag. With the defaults and
-        ' a save path of C:\Out\a.pdf this gives
+        ' Fields are positional: sheet filter, quoted filter text, host-name filter flag, export
+        ' grouping, grouping characters, quoted save path, print-all flag, dated-subfolder flag.
+        ' With the defaults and a save path of C:\Out\a.pdf this gives
         ' AllSheets,"",0,AllSheetsCombined,,"C:\Out\a.pdf",0,0. Reordering shifts every later
         ' field.
-        FunctionParameters = CADExportSheetsParameter & ",""" & CADExportSheetsParameterSystemfield & """," & CADExportSheetCreateSubFolder & "," _
-            & CADExportType & "," & CADExportGrouping & ",""" & SaveLocation & """," & CADExportSheetOnlyExportWhenModified & "," & CADExportSheetOpenFolder
+        FunctionParameters = SheetSet & ",""" & SheetSetName & """," & FilterByHostName & "," _
+            & SheetExportGrouping & "," & SheetExportGroupingNumChar & ",""" & SaveLocation & """," & PrintAllSheets & "," & DatedSubfolder
 
         'Close form
         Me.Close()
@@ -145,14 +145,14 @@ Public Class Settings_DisplayClashes
         If Not SaveLocationTextBox.Text = "" Then
             ' When the typed folder exists, this replaces the full-path FileName set above with
             ' just the folder and the file name.
-            Dim CSFolder As String = FolderFromFileName(SaveLocationTextBox.Text)
-            If IO.Directory.Exists(CSFolder) Then
-                SaveFile.InitialDirectory = CSFolder
-                Dim CSFileName As String = FileNameFromPath(SaveLocationTextBox.Text)
+            Dim SaveFolder As String = FolderFromFileName(SaveLocationTextBox.Text)
+            If IO.Directory.Exists(SaveFolder) Then
+                SaveFile.InitialDirectory = SaveFolder
+                Dim SaveFileName As String = FileNameFromPath(SaveLocationTextBox.Text)
                 ' An empty name means the text ended in a backslash, so the earlier FileName is
                 ' kept.
-                If Not CSFileName = "" Then
-                    SaveFile.FileName = CSFileName
+                If Not SaveFileName = "" Then
+                    SaveFile.FileName = SaveFileName
                 End If
             End If
         End If
@@ -167,7 +167,7 @@ Public Class Settings_DisplayClashes
             SaveLocationTextBox.Text = SaveFilePath
 
             'Change file path variable
-            CSFilePath = SaveFilePath
+            PDFFilePath = SaveFilePath
         End If
     End Sub
 
@@ -209,7 +209,7 @@ Public Class Settings_DisplayClashes
     End Sub
 
     '---------------------------------------------------------------------------------------'
-    'Handle enable/disable of text box when selecting the different CAD export parameters '
+    'Handle enable/disable of text box when selecting the sheet and grouping options        '
     '---------------------------------------------------------------------------------------'
     Private Sub SheetsThatStartWithRadioButton_Checked(sender As Object, e As RoutedEventArgs) Handles SheetsThatStartWithRadioButton.Checked
         ' The text box field may not be assigned yet if this handler runs while the XAML is still
