@@ -1,7 +1,7 @@
 Imports System.Windows
 
 Public Class Settings_Print
-    Public Property CSFilePath As String = ""
+    Public Property PDFFilePath As String = ""
     Public Property HasCancelled As Boolean = True
 
     Public Property OpenDetached As Boolean = False
@@ -43,7 +43,7 @@ Public Class Settings_Print
         Dim CreateDatedSubfolderInt As String = "0"
         Dim GroupBySetting As String = "AllSheetsCombined"
         Dim GroupBySettingChars As String = "0"
-        Dim SheetSuffix As String = ""
+        Dim SaveLocation As String = ""
         Dim PaperSource As String = "UseSheetSize"
         Dim Scaling As String = "Zoom"
         Dim ZoomPercentage As String = "100"
@@ -125,13 +125,13 @@ Public Class Settings_Print
             GroupBySetting = "GroupSheetsReverseName"
             GroupBySettingChars = GroupPDFByCharNumTextBox2.Text
         End If
-        SheetSuffix = SaveLocationTextBox.Text
+        SaveLocation = SaveLocationTextBox.Text
 
 
 
         FunctionParameters = SheetsToPrintString + ",""" + SheetsToPrintCriteria _
             + """," + PrintLinkedSheetsInt + "," + GroupBySetting + "," + GroupBySettingChars _
-            + ",""" + SheetSuffix + """," + PaperSource + "," + Scaling + "," + ZoomPercentage + "," + AlignmentToPrintingArea _
+            + ",""" + SaveLocation + """," + PaperSource + "," + Scaling + "," + ZoomPercentage + "," + AlignmentToPrintingArea _
             + "," + DrawingAreaSizeForPrintingArea + "," + RasterQuality + "," + Colors + "," + ColorsIfVector _
             + "," + LinksInBlue + "," + HideRefPlanes + "," + HideUnreferencedViewTags + "," + MaskCoincidentLines _
             + "," + HideScopeBoxes + "," + HideCropBoundaries + "," + ReplaceHalftoneWithThinLines + "," + ColorDepth _
@@ -170,7 +170,7 @@ Public Class Settings_Print
         If result = True Then
             Dim filename As String = FileRoutines.GetUNCPath(dlg.FileName)
             SaveLocationTextBox.Text = filename
-            CSFilePath = filename
+            PDFFilePath = filename
         End If
     End Sub
 
@@ -198,11 +198,11 @@ Public Class Settings_Print
 
         'Read defaults from .ini if present
         If System.IO.File.Exists(BradeRiaSettingsFileName) Then
-            Dim FunctionParametersRead As String = ""
+            Dim PrintDefaults As String = ""
             Try
-                FunctionParametersRead = FileRoutines.ReadValueFromIni("CyneVanPrintSettings", BradeRiaSettingsFileName)
-                If FunctionParametersRead <> "" Then
-                    Dim DefaultsArray() As String = FunctionParametersRead.Split(vbTab)
+                PrintDefaults = FileRoutines.ReadValueFromIni("CyneVanPrintSettings", BradeRiaSettingsFileName)
+                If PrintDefaults <> "" Then
+                    Dim DefaultsArray() As String = PrintDefaults.Split(vbTab)
                     RasterQualityComboBox.SelectedIndex = Integer.Parse(DefaultsArray(0))
                     ColorsComboBox.SelectedIndex = Integer.Parse(DefaultsArray(1))
                     VectorRadioButton.IsChecked = CBool(DefaultsArray(2))
@@ -279,8 +279,8 @@ Public Class Settings_Print
         My.Computer.FileSystem.CreateDirectory(BradeRiaSettingsPath)
         Dim BradeRiaSettingsFileName = BradeRiaSettingsPath + "GarroFen.ini"
         Dim IniSectionName = "CyneVanPrintSettings"
-        Dim FunctionParameters As String = ""
-        FileRoutines.WriteorCreateValueAndIni(BradeRiaSettingsFileName, IniSectionName, FunctionParameters)
+        Dim PrintDefaults As String = ""
+        FileRoutines.WriteorCreateValueAndIni(BradeRiaSettingsFileName, IniSectionName, PrintDefaults)
 
         RasterQualityComboBox.SelectedIndex = 2
         ColorsComboBox.SelectedIndex = 0
@@ -301,14 +301,14 @@ Public Class Settings_Print
         My.Computer.FileSystem.CreateDirectory(BradeRiaSettingsPath)
         Dim BradeRiaSettingsFileName = BradeRiaSettingsPath + "GarroFen.ini"
         Dim IniSectionName = "CyneVanPrintSettings"
-        Dim FunctionParameters As String = RasterQualityComboBox.SelectedIndex & Chr(9) & ColorsComboBox.SelectedIndex _
-            & Chr(9) & VectorRadioButton.IsChecked & Chr(9) & LinksInBlueCheckbox.IsChecked _
-            & Chr(9) & HideRefPlanesCheckbox.IsChecked & Chr(9) & HideUnreferencedViewTagsCheckbox.IsChecked _
-            & Chr(9) & MaskRegionEdgesCheckbox.IsChecked & Chr(9) & HideScopeBoxesCheckbox.IsChecked _
-            & Chr(9) & HideCropBoundariesCheckbox.IsChecked & Chr(9) & ReplaceHalftoneCheckbox.IsChecked _
-            & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9)
+        Dim PrintDefaults As String = RasterQualityComboBox.SelectedIndex & vbTab & ColorsComboBox.SelectedIndex _
+            & vbTab & VectorRadioButton.IsChecked & vbTab & LinksInBlueCheckbox.IsChecked _
+            & vbTab & HideRefPlanesCheckbox.IsChecked & vbTab & HideUnreferencedViewTagsCheckbox.IsChecked _
+            & vbTab & MaskRegionEdgesCheckbox.IsChecked & vbTab & HideScopeBoxesCheckbox.IsChecked _
+            & vbTab & HideCropBoundariesCheckbox.IsChecked & vbTab & ReplaceHalftoneCheckbox.IsChecked _
+            & vbTab & vbTab & vbTab & vbTab & vbTab
 
-        FileRoutines.WriteorCreateValueAndIni(BradeRiaSettingsFileName, IniSectionName, FunctionParameters)
+        FileRoutines.WriteorCreateValueAndIni(BradeRiaSettingsFileName, IniSectionName, PrintDefaults)
         MsgBox("Defaults saved to " + BradeRiaSettingsFileName, vbOKOnly, "Write Default Settings")
     End Sub
 
