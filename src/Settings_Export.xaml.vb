@@ -121,7 +121,7 @@ Public Class Settings_Export
     End Sub
 
     Private Sub SelectSaveLocationButton_Click(sender As Object, e As RoutedEventArgs) Handles SelectSaveLocationButton.Click
-        Dim RFPath = ""
+        Dim ExportPath = ""
 
         ' The file dialog stands in for a folder picker. Turning off the existence and name checks
         ' lets the placeholder file name pass, and only its directory is kept.
@@ -136,12 +136,12 @@ Public Class Settings_Export
         dialog.Title = "Choose Export Folder Location"
 
         If dialog.ShowDialog() = Forms.DialogResult.OK Then
-            Dim RFLocations As New FileInfo(dialog.FileName)
-            RFPath = RFLocations.Directory.FullName
+            Dim SelectedFile As New FileInfo(dialog.FileName)
+            ExportPath = SelectedFile.Directory.FullName
 
-            Dim ReturnLocation = FileRoutines.GetUNCPath(RFPath)
+            Dim UNCPath = FileRoutines.GetUNCPath(ExportPath)
 
-            SaveLocationTextBox.Text = ReturnLocation
+            SaveLocationTextBox.Text = UNCPath
         End If
     End Sub
 

@@ -95,22 +95,22 @@ Public Class Settings_Schedule
     End Sub
 
     Private Sub TimeTextBox_LostFocus(sender As Object, e As RoutedEventArgs) Handles TimeTextBox.LostFocus
-        CheckTexboxDate(sender, e)
+        CheckTextboxTime(sender, e)
     End Sub
 
     Private Sub TimeTextBox2_LostFocus(sender As Object, e As RoutedEventArgs) Handles TimeTextBox2.LostFocus
-        CheckTexboxDate(sender, e)
+        CheckTextboxTime(sender, e)
     End Sub
 
     Private Sub TimeTextBox3_LostFocus(sender As Object, e As RoutedEventArgs) Handles TimeTextBox3.LostFocus
-        CheckTexboxDate(sender, e)
+        CheckTextboxTime(sender, e)
     End Sub
 
     Private Sub TimeTextBox4_LostFocus(sender As Object, e As RoutedEventArgs) Handles TimeTextBox4.LostFocus
-        CheckTexboxDate(sender, e)
+        CheckTextboxTime(sender, e)
     End Sub
 
-    Private Sub CheckTexboxDate(sender As Object, e As RoutedEventArgs)
+    Private Sub CheckTextboxTime(sender As Object, e As RoutedEventArgs)
         Dim tb As TextBox = CType(sender, TextBox)
 
         Dim date_ As Date
