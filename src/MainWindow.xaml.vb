@@ -75,11 +75,10 @@ Class MainWindow
                     TransferInputFileToCurrentRevitTasksFile(arg)
                     AutomateTaskFromStart = True
                 Else
-                    Dim FailedToFindMessage As String = DateTime.Now.ToString
                     Try
                         ' A log line is the timestamp, a tab, a bracketed tag, a tab and the text,
                         ' written in UTF-16 like every other log write here.
-                        File.AppendAllText(RFAutomationLogPath, FailedToFindMessage & vbTab & "[SCHEDULED TASK ERROR]" & vbTab & "File not found: " & arg & vbNewLine, System.Text.Encoding.Unicode)
+                        File.AppendAllText(RFAutomationLogPath, DateTime.Now.ToString & vbTab & "[SCHEDULED TASK ERROR]" & vbTab & "File not found: " & arg & vbNewLine, System.Text.Encoding.Unicode)
                         Process.Start(New ProcessStartInfo With {.UseShellExecute = True, .FileName = RFAutomationLogPath})
                         Me.Close()
                     Catch ex As Exception
@@ -93,13 +92,11 @@ Class MainWindow
         ' exception is logged instead of shown.
         If AutomateTaskFromStart Then
             Try
-                Dim StartingMessage As String = DateTime.Now.ToString
-                File.AppendAllText(RFAutomationLogPath, StartingMessage & vbTab & "[SCHEDULED TASK STARTING]" & vbTab & "RFAutomator has been started from a scheduled task." & vbNewLine, System.Text.Encoding.Unicode)
+                File.AppendAllText(RFAutomationLogPath, DateTime.Now.ToString & vbTab & "[SCHEDULED TASK STARTING]" & vbTab & "RFAutomator has been started from a scheduled task." & vbNewLine, System.Text.Encoding.Unicode)
                 OpenRevitVersionsForCurrentTaskFile()
                 Me.Close()
             Catch ex As Exception
-                Dim ErrorMessage As String = DateTime.Now.ToString
-                File.AppendAllText(RFAutomationLogPath, ErrorMessage & vbTab & "[SCHEDULED TASK ERROR]" & vbTab & "Error starting Revit: " & ex.Message & vbNewLine, System.Text.Encoding.Unicode)
+                File.AppendAllText(RFAutomationLogPath, DateTime.Now.ToString & vbTab & "[SCHEDULED TASK ERROR]" & vbTab & "Error starting Revit: " & ex.Message & vbNewLine, System.Text.Encoding.Unicode)
             End Try
 
         End If
@@ -142,7 +139,7 @@ Class MainWindow
         ListOfAllActions.Clear()
         Dim MyUsername As String = ""
         Try
-            MyUsername = (System.Environment.UserName)
+            MyUsername = System.Environment.UserName
         Catch ex As Exception
 
         End Try
@@ -301,8 +298,7 @@ Class MainWindow
             Dim RevitInstallDir As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles).Replace(" (x86)", "") & "\Autodesk\Revit " & Ver & "\Revit.exe"
             Dim RevitProcess As New Process
             If File.Exists(RevitInstallDir) Then
-                Dim MessageText As String = DateTime.Now.ToString
-                File.AppendAllText(RFAutomationLogPath, MessageText & vbTab & "[SCHEDULED TASK STARTING]" & vbTab & "RFAutomator is starting Revit " & Ver & vbNewLine, System.Text.Encoding.Unicode)
+                File.AppendAllText(RFAutomationLogPath, DateTime.Now.ToString & vbTab & "[SCHEDULED TASK STARTING]" & vbTab & "RFAutomator is starting Revit " & Ver & vbNewLine, System.Text.Encoding.Unicode)
                 Dim processToStartRevit As New ProcessStartInfo With {
                    .FileName = RevitInstallDir
                        }
@@ -314,8 +310,7 @@ Class MainWindow
                 ' A run started from a task file has no one to answer a message box, so the
                 ' problem goes to the log instead.
                 If RunningSilently Then
-                    Dim ErrorMessage As String = DateTime.Now.ToString
-                    File.AppendAllText(RFAutomationLogPath, ErrorMessage & vbTab & "[SCHEDULED TASK ERROR]" & vbTab & "Unable to find Revit in the standard install location: " & RevitInstallDir & vbNewLine, System.Text.Encoding.Unicode)
+                    File.AppendAllText(RFAutomationLogPath, DateTime.Now.ToString & vbTab & "[SCHEDULED TASK ERROR]" & vbTab & "Unable to find Revit in the standard install location: " & RevitInstallDir & vbNewLine, System.Text.Encoding.Unicode)
                 Else
                     MsgBox("Unable to find Revit in the standard install location: " & RevitInstallDir,, "Revit is Missing")
                 End If
@@ -365,8 +360,7 @@ Class MainWindow
             End If
         Catch ex As Exception
             If RunningSilently Then
-                Dim FailedToFindMessage As String = DateTime.Now.ToString
-                File.AppendAllText(RFAutomationLogPath, FailedToFindMessage & vbTab & "[INPUT FILE ERROR]" & vbTab & ex.Message & vbNewLine, System.Text.Encoding.Unicode)
+                File.AppendAllText(RFAutomationLogPath, DateTime.Now.ToString & vbTab & "[INPUT FILE ERROR]" & vbTab & ex.Message & vbNewLine, System.Text.Encoding.Unicode)
             Else
                 MsgBox("Error Reading Input File: " & ReceivedInputFile & vbNewLine & ex.Message)
             End If
@@ -567,10 +561,9 @@ Class MainWindow
 
         Dim FilePathToWrite As String = MyDocsPath & "\RFTools Files\RFAutomation\RFAutomationPresets.txt"
         Try
-            Dim path As String = FilePathToWrite
             ' FileMode.Create truncates the file, so afterwards it holds exactly ListOfAllPresets.
             ' Closing the writer also closes the stream.
-            Dim fs As FileStream = New FileStream(path, FileMode.Create, FileAccess.Write)
+            Dim fs As FileStream = New FileStream(FilePathToWrite, FileMode.Create, FileAccess.Write)
             Using sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.Unicode)
                 For Each Preset In ListOfAllPresets
                     Dim OpenDetached As String = "0"
@@ -698,8 +691,7 @@ Class MainWindow
 
     Private Sub TransferAllCollectionsToText(RFCollectionsPath As String, MyCollectionsList As List(Of TaskPreset))
 
-        Dim FilePathToWrite As String = RFCollectionsPath
-        Dim fs As FileStream = New FileStream(FilePathToWrite, FileMode.Create, FileAccess.Write)
+        Dim fs As FileStream = New FileStream(RFCollectionsPath, FileMode.Create, FileAccess.Write)
         Using sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.Unicode)
             For Each Preset In MyCollectionsList
                 Dim OpenDetached As String = "0"
@@ -920,12 +912,10 @@ Class MainWindow
                         ' whole file.
                         ListOfStrings.Insert(ListOfStrings.Count, OutputText)
                         allLines = ListOfStrings.ToArray
-                        Dim lines As IEnumerable(Of String) = DirectCast(allLines, IEnumerable(Of String))
-                        File.WriteAllLines(RFAutomationTasksPath, lines, System.Text.Encoding.Unicode)
+                        File.WriteAllLines(RFAutomationTasksPath, allLines, System.Text.Encoding.Unicode)
                     Else
                         Dim allLines() As String = {OutputText}
-                        Dim lines As IEnumerable(Of String) = DirectCast(allLines, IEnumerable(Of String))
-                        File.WriteAllLines(RFAutomationTasksPath, lines, System.Text.Encoding.Unicode)
+                        File.WriteAllLines(RFAutomationTasksPath, allLines, System.Text.Encoding.Unicode)
                     End If
 OpenRevit:
                     Dim RevitInstallDir As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles).Replace(" (x86)", "") & "\Autodesk\Revit " & model_item.Year & "\Revit.exe"
@@ -963,7 +953,7 @@ OpenRevit:
     Private Sub SearchTimer_Tick(sender As Object, e As EventArgs) Handles _searchTimer.Tick
         ' The timer is stopped first so each pause in typing filters once, not every half second.
         _searchTimer.Stop()
-        Dim SearchText As String = (Me.ModelSearchTextBox.Text).ToLower
+        Dim SearchText As String = Me.ModelSearchTextBox.Text.ToLower
         If SearchText = "" Then
             Me.RecentModelsListBox.ItemsSource = AllModelListboxItems
         Else
@@ -1839,8 +1829,7 @@ OpenRevit:
                             ' earlier file with the same name is replaced, and the tasks then
                             ' follow after that blank line.
                             Dim allLines As String() = {""}
-                            Dim lines As IEnumerable(Of String) = DirectCast(allLines, IEnumerable(Of String))
-                            File.WriteAllLines(InputFilePath, lines, System.Text.Encoding.Unicode)
+                            File.WriteAllLines(InputFilePath, allLines, System.Text.Encoding.Unicode)
                             For Each QueuedTask In AllAutomationListboxItems
                                 WriteTaskToNewScheduleTasksFile(QueuedTask, InputFilePath)
                             Next
@@ -1850,7 +1839,7 @@ OpenRevit:
 
                         ' The file path is quoted so that a path with spaces arrives as one
                         ' argument. The constructor recognises it by its ".txt" ending.
-                        task.Actions.Add(New Microsoft.Win32.TaskScheduler.ExecAction(MyRFAutomatorExePath, Chr(34) & InputFilePath & Chr(34)))
+                        task.Actions.Add(New Microsoft.Win32.TaskScheduler.ExecAction(MyRFAutomatorExePath, """" & InputFilePath & """"))
 
                         ' The user's SID is appended so that the same task name, chosen under
                         ' different Windows accounts, gives different registered names.
@@ -2086,9 +2075,8 @@ OpenRevit:
     ''' throwing.
     ''' </summary>
     Public Function WriteorCreateLog(LogFilePath As String, ValueToWrite As String) As Boolean
-        Dim MessageText As String = DateTime.Now.ToString
         Try
-            File.AppendAllText(LogFilePath, MessageText & vbTab & ValueToWrite & vbNewLine, System.Text.Encoding.Unicode)
+            File.AppendAllText(LogFilePath, DateTime.Now.ToString & vbTab & ValueToWrite & vbNewLine, System.Text.Encoding.Unicode)
             Return True
         Catch ex As Exception
             Return False
@@ -2122,8 +2110,7 @@ OpenRevit:
                     My.Computer.FileSystem.CreateDirectory(RFToolsFilesPath & "RFAutomation\")
                     My.Computer.FileSystem.CreateDirectory(RFToolsFilesPath & "RFAutomation\Scheduled Tasks\")
                     Dim allLines As String() = {""}
-                    Dim lines As IEnumerable(Of String) = DirectCast(allLines, IEnumerable(Of String))
-                    File.WriteAllLines(InputFilePath, lines, System.Text.Encoding.Unicode)
+                    File.WriteAllLines(InputFilePath, allLines, System.Text.Encoding.Unicode)
                     For Each Task In AllAutomationListboxItems
                         WriteTaskToNewScheduleTasksFile(Task, InputFilePath)
                     Next
@@ -2148,10 +2135,9 @@ OpenRevit:
                     ' "pause" keeps the console window open after the run so its output can be
                     ' read.
                     Dim allLines As String() = {TextToWrite, "pause"}
-                    Dim lines As IEnumerable(Of String) = DirectCast(allLines, IEnumerable(Of String))
                     ' The file is written as ASCII, so any non-ASCII character in either path is
                     ' written as "?".
-                    File.WriteAllLines(CreateNewFile.FileName, lines, System.Text.Encoding.ASCII)
+                    File.WriteAllLines(CreateNewFile.FileName, allLines, System.Text.Encoding.ASCII)
                     MsgBox("Done writing .bat file: " & CreateNewFile.FileName,, "Finished Creating .bat")
                 End If
             Catch ex As Exception
@@ -2184,7 +2170,7 @@ OpenRevit:
         Dim Revit2022orNewerSelected As Boolean = False
         For Each SelectedModel In RecentModelsListBox.SelectedItems
             ' Year must hold a whole number, because Integer.Parse throws on anything else.
-            Dim SelectedYear As Integer = Integer.Parse((DirectCast(SelectedModel, ModelListItem)).Year)
+            Dim SelectedYear As Integer = Integer.Parse(DirectCast(SelectedModel, ModelListItem).Year)
             If SelectedYear < 2022 Then
                 Revit2021Selected = True
             Else
@@ -2194,7 +2180,7 @@ OpenRevit:
 
         Dim MyUsername As String = ""
         Try
-            MyUsername = (System.Environment.UserName)
+            MyUsername = System.Environment.UserName
         Catch ex As Exception
 
         End Try
