@@ -242,24 +242,24 @@ Class MainWindow
         ListOfAllActions.Add(FourthActionToAdd)
 
 
-        Dim FiftActionToAdd As New TaskPreset
-        FiftActionToAdd.Tool = "Display Clashes"
-        FiftActionToAdd.CustomizeDescription = ""
-        FiftActionToAdd.PresetName = ""
-        FiftActionToAdd.ModelName = ""
-        FiftActionToAdd.CentralPath = ""
-        FiftActionToAdd.RevitVersion = ""
-        FiftActionToAdd.ProjectGUID = ""
-        FiftActionToAdd.ModelGUID = ""
-        FiftActionToAdd.BIM360CloudRegion = ""
-        FiftActionToAdd.RFFunction = "DisplayClashes"
-        FiftActionToAdd.FunctionParameters = ""
-        FiftActionToAdd.CSFilePath = ""
-        FiftActionToAdd.Creator = MyUsername
-        FiftActionToAdd.OpenDetached = False
-        FiftActionToAdd.SyncBeforeClose = False
-        FiftActionToAdd.LeaveOpen = False
-        ListOfAllActions.Add(FiftActionToAdd)
+        Dim FifthActionToAdd As New TaskPreset
+        FifthActionToAdd.Tool = "Display Clashes"
+        FifthActionToAdd.CustomizeDescription = ""
+        FifthActionToAdd.PresetName = ""
+        FifthActionToAdd.ModelName = ""
+        FifthActionToAdd.CentralPath = ""
+        FifthActionToAdd.RevitVersion = ""
+        FifthActionToAdd.ProjectGUID = ""
+        FifthActionToAdd.ModelGUID = ""
+        FifthActionToAdd.BIM360CloudRegion = ""
+        FifthActionToAdd.RFFunction = "DisplayClashes"
+        FifthActionToAdd.FunctionParameters = ""
+        FifthActionToAdd.CSFilePath = ""
+        FifthActionToAdd.Creator = MyUsername
+        FifthActionToAdd.OpenDetached = False
+        FifthActionToAdd.SyncBeforeClose = False
+        FifthActionToAdd.LeaveOpen = False
+        ListOfAllActions.Add(FifthActionToAdd)
 
         ActionsListBox.ItemsSource = ListOfAllActions
 
@@ -718,7 +718,7 @@ Class MainWindow
         AllModelListboxItems.Clear()
         Dim FilePath As String = MyDocsPath & "\RFTools Files\RFAutomation\ModelOpenHistory.txt"
         Try
-            Dim ModelNames As New List(Of String)
+            Dim ModelKeys As New List(Of String)
             If File.Exists(FilePath) Then
                 Dim allLines = File.ReadAllLines(FilePath)
                 Dim StringCounter As Integer = allLines.Length - 1
@@ -778,10 +778,10 @@ Class MainWindow
                             ' A model is identified by file name, central path, model GUID and
                             ' project GUID together. The same file name at another path is listed
                             ' twice.
-                            Dim NewModelUserName As String = NewModelListItem.ModelFileName & NewModelListItem.CentralPath & NewModelListItem.MyDocModelGUID & NewModelListItem.MyDocProjectGUID
-                            If Not ModelNames.Contains(NewModelUserName) AndAlso Not NewModelListItem.ModelFileName = "" Then
+                            Dim NewModelKey As String = NewModelListItem.ModelFileName & NewModelListItem.CentralPath & NewModelListItem.MyDocModelGUID & NewModelListItem.MyDocProjectGUID
+                            If Not ModelKeys.Contains(NewModelKey) AndAlso Not NewModelListItem.ModelFileName = "" Then
                                 AllModelListboxItems.Add(NewModelListItem)
-                                ModelNames.Add(NewModelUserName)
+                                ModelKeys.Add(NewModelKey)
                             End If
                         End If
                     Catch ex As Exception
@@ -845,11 +845,11 @@ Class MainWindow
         For Each visual In Me.MainViewport3D.Children
             ' Only apply to the ModelVisual3D objects in the scene
             If visual.[GetType]() Is GetType(ModelVisual3D) Then
-                Dim drebelVisual As ModelVisual3D = CType(visual, ModelVisual3D)
+                Dim modelVisual As ModelVisual3D = CType(visual, ModelVisual3D)
                 myAxisAngleRotation3d.Axis = New Vector3D(0, 1, 0)
                 Dim myRotateTransform3D As New RotateTransform3D
                 myRotateTransform3D.Rotation = myAxisAngleRotation3d
-                drebelVisual.Transform = myRotateTransform3D
+                modelVisual.Transform = myRotateTransform3D
 
                 Dim myDoubleAnimation As New DoubleAnimation
                 ' The angle runs from Angle+360 down to Angle over 10 s and repeats, giving one
@@ -860,11 +860,11 @@ Class MainWindow
                 myDoubleAnimation.AutoReverse = False
                 myDoubleAnimation.RepeatBehavior = RepeatBehavior.Forever
                 myDoubleAnimation.Duration = New Duration(TimeSpan.FromSeconds(10))
-                Dim myStoryboard10 As New Storyboard()
-                myStoryboard10.Children.Add(myDoubleAnimation)
+                Dim myStoryboard As New Storyboard()
+                myStoryboard.Children.Add(myDoubleAnimation)
                 Storyboard.SetTargetName(myDoubleAnimation, "myAngleRotation")
                 Storyboard.SetTargetProperty(myDoubleAnimation, New PropertyPath(AxisAngleRotation3D.AngleProperty))
-                myStoryboard10.Begin(Me)
+                myStoryboard.Begin(Me)
             End If
         Next
     End Sub
@@ -1235,9 +1235,9 @@ OpenRevit:
             Dim NWCExportViewName As String = ""
             Dim SaveLocation As String = ""
 
-            ' Quoted fields are honoured, so "[ALL]" and the quoted empty value come back without
-            ' their quotes. LinksSubFolderName and SaveLocation are written unquoted, so a comma
-            ' in either would shift every later field.
+            ' Quoted fields are honoured, so "[ALL]", the links subfolder, the save location and
+            ' the quoted empty value come back without their quotes, and a comma inside a quoted
+            ' field does not shift the later fields.
             Using Reader As New Microsoft.VisualBasic.FileIO.TextFieldParser(New StringReader(CurrentAction.FunctionParameters))
                 Reader.Delimiters = {","}
                 Reader.HasFieldsEnclosedInQuotes = True
@@ -1422,11 +1422,11 @@ OpenRevit:
                     SheetExportGrouping = currentRow(3)
                     SheetExportGroupingNumChar = currentRow(4)
                     SheetExportPDFsLocation = currentRow(5)
-                    Dim PrintSetName As String = currentRow(6)
-                    Dim PrintPaperSizeName As String = currentRow(7)
-                    Dim PrintCombineSheets As String = currentRow(8)
-                    Dim PrintCombinedFilePath As String = currentRow(9)
-                    Dim PrintFilePath As String = currentRow(10)
+                    Dim PaperSource As String = currentRow(6)
+                    Dim Scaling As String = currentRow(7)
+                    Dim ZoomPercentage As String = currentRow(8)
+                    Dim AlignmentToPrintingArea As String = currentRow(9)
+                    Dim DrawingAreaSizeForPrintingArea As String = currentRow(10)
                     gdiImageQuality = currentRow(11)
                     gdiColorMode = currentRow(12)
                     gdiRasterOption = currentRow(13)
@@ -1436,10 +1436,10 @@ OpenRevit:
                     gdiRasterHideRegionEdges = currentRow(17)
                     gdiRasterHideScopeBox = currentRow(18)
                     gdiRasterHideCropBoundaries = currentRow(19)
-                    Dim gdiRasterReplaceHalftonePrintex As String = currentRow(20)
-                    Dim PrintSelectionBoxLeft As String = currentRow(21)
-                    Dim PrintSelectionBoxBottom As String = currentRow(22)
-                    Dim PrintSelectionBoxRight As String = currentRow(23)
+                    gdiRasterReplaceHalftone = currentRow(20)
+                    Dim ColorDepth As String = currentRow(21)
+                    Dim HiddenLineViews As String = currentRow(22)
+                    Dim ReplaceHalftoneWithThinLines2 As String = currentRow(23)
                     If currentRow.Length > 24 Then
                         SheetCreateSubFolder = currentRow(24)
                     End If
@@ -1470,7 +1470,7 @@ OpenRevit:
                     If gdiRasterHideCropBoundaries = "0" Then
                         PrintSettingsWindow.HideCropBoundariesCheckbox.IsChecked = False
                     End If
-                    If gdiRasterReplaceHalftonePrintex = "1" Then
+                    If gdiRasterReplaceHalftone = "1" Then
                         PrintSettingsWindow.ReplaceHalftoneCheckbox.IsChecked = True
                     End If
                     PrintSettingsWindow.SheetSetNameTextBox.Text = SheetSetName
@@ -1796,10 +1796,10 @@ OpenRevit:
                                 Continue While
                             End If
                             Dim ScheduledTimeAsTime As DateTime = DateTime.Parse(inputtimestring)
-                            Dim weeklyTrigger As New Microsoft.Win32.TaskScheduler.DailyTrigger(1)
-                            weeklyTrigger.DaysInterval = 1
-                            weeklyTrigger.StartBoundary = Date.Today.AddHours(ScheduledTimeAsTime.Hour).AddMinutes(ScheduledTimeAsTime.Minute)
-                            task.Triggers.Add(weeklyTrigger)
+                            Dim dailyTrigger As New Microsoft.Win32.TaskScheduler.DailyTrigger(1)
+                            dailyTrigger.DaysInterval = 1
+                            dailyTrigger.StartBoundary = Date.Today.AddHours(ScheduledTimeAsTime.Hour).AddMinutes(ScheduledTimeAsTime.Minute)
+                            task.Triggers.Add(dailyTrigger)
                         ElseIf settingsWindow.OnLoginRadioButton.IsChecked = True Then
                             ' This fires only when the current Windows account logs on, not when
                             ' any other user does.
