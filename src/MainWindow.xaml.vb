@@ -188,7 +188,6 @@ Class MainWindow
         Dim NWCConvertLinks As String = "0"
         Dim NWCWholeProject As String = ""
         Dim NWCExportView As String = "0"
-        Dim NWCExportViewName As String = ""
         Dim SaveLocation As String = ""
         SaveLocation = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
         ' The default export parameters come out as 1,"[ALL]",1,0,1,Linked Files,0,1,1,0,"",0,<My
@@ -813,7 +812,6 @@ Class MainWindow
         Dim TaskListFilePath As String = MyDocsPath & "\RFTools Files\RFAutomation\RFAutomationTaskList.txt"
         Dim StringCount As Integer = 0
         Try
-            Dim ModelNames As New List(Of String)
             If File.Exists(TaskListFilePath) Then
                 Dim allLines = File.ReadAllLines(TaskListFilePath)
                 Dim FileLines As Integer = allLines.Length - 1
@@ -1078,7 +1076,6 @@ OpenRevit:
             End If
         ElseIf SelectedTaskPreset.Tool = "Display Clashes" Then
             Dim ClashSettingsWindow As New Settings_DisplayClashes
-            Dim FirstModelName As String = ""
             For Each Item In RecentModelsListBox.SelectedItems
                 Dim modelitem As ModelListItem = DirectCast(Item, ModelListItem)
                 ClashSettingsWindow.ModelName = modelitem.ModelFileName
@@ -1407,7 +1404,6 @@ OpenRevit:
             Dim gdiRasterHideScopeBox As String = "1"
             Dim gdiRasterHideCropBoundaries As String = "1"
             Dim gdiRasterReplaceHalftone As String = "0"
-            Dim sheetNumStartChar As String = ""
             Dim PrintLinkedSheets As String = ""
             Using Reader As New Microsoft.VisualBasic.FileIO.TextFieldParser(New StringReader(CurrentAction.FunctionParameters))
                 Reader.Delimiters = {","}

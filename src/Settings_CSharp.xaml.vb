@@ -17,20 +17,20 @@ Partial Public Class Settings_CSharp
     Private Sub SelectSaveLocationButton_Click(sender As Object, e As RoutedEventArgs) Handles SelectSaveLocationButton.Click
 
 
-        Dim saveFileDialog As New Microsoft.Win32.OpenFileDialog
+        Dim dialog As New Microsoft.Win32.OpenFileDialog
 
         If SaveLocationTextBox.Text <> "" Then
-            saveFileDialog.FileName = SaveLocationTextBox.Text
+            dialog.FileName = SaveLocationTextBox.Text
         Else
-            saveFileDialog.FileName = System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
+            dialog.FileName = System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
         End If
 
-        saveFileDialog.DefaultExt = ".cs"
-        saveFileDialog.Filter = "C# Files|*.cs|Text Files|*.txt"
+        dialog.DefaultExt = ".cs"
+        dialog.Filter = "C# Files|*.cs|Text Files|*.txt"
 
         ' Dismissing the dialog leaves the text box and CSFilePath unchanged.
-        If saveFileDialog.ShowDialog Then
-            Dim UNCPath As String = FileRoutines.GetUNCPath(saveFileDialog.FileName)
+        If dialog.ShowDialog Then
+            Dim UNCPath As String = FileRoutines.GetUNCPath(dialog.FileName)
             SaveLocationTextBox.Text = UNCPath
             CSFilePath = UNCPath
         End If
